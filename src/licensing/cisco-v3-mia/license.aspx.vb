@@ -1,6 +1,6 @@
 Imports System.Text
 
-Partial Class licensing_cisco_v3_mia_license
+Partial Public Class licensing_cisco_v3_mia_license
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 

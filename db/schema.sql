@@ -1,0 +1,31 @@
+CREATE DATABASE IF NOT EXISTS autoprov;
+USE autoprov;
+
+CREATE TABLE IF NOT EXISTS schemes (
+    ID INT AUTO_INCREMENT PRIMARY KEY,
+    GUID VARCHAR(36) NOT NULL UNIQUE,
+    trialDays INT NOT NULL DEFAULT 0
+);
+
+-- ValidUntil in year 1899 means no end date; a test key's end is CreatedOn plus the scheme's trial days.
+CREATE TABLE IF NOT EXISTS ninja_keys_license_codes (
+    ID INT AUTO_INCREMENT PRIMARY KEY,
+    GUID VARCHAR(36) NOT NULL UNIQUE,
+    SchemeGUID VARCHAR(36) NOT NULL,
+    LicenseKey VARCHAR(64) NOT NULL,
+    CustomerNumber VARCHAR(32) NOT NULL,
+    IsActive TINYINT(1) NOT NULL DEFAULT 1,
+    Deleted TINYINT(1) NOT NULL DEFAULT 0,
+    IsTestKey TINYINT(1) NOT NULL DEFAULT 0,
+    CreatedOn DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    ValidUntil DATETIME NOT NULL DEFAULT '1899-12-30',
+    MaxLicenses INT NOT NULL DEFAULT 1
+);
+
+-- One row for each phone (SessionID) registered on a key.
+CREATE TABLE IF NOT EXISTS ninja_keys_dl (
+    ID INT AUTO_INCREMENT PRIMARY KEY,
+    LicenseKeyGUID VARCHAR(36) NOT NULL,
+    SessionID VARCHAR(64) NOT NULL,
+    CreatedOn DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
