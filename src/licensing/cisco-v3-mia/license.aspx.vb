@@ -189,34 +189,27 @@ Partial Public Class licensing_cisco_v3_mia_license
 
 #Region ":: JS & JQuery Ajax Functions ::"
     Private Function jQueryAjax_OnError() As String
-        Dim r As String
         Dim sb As New StringBuilder
         ' pt_handlerError goes unescaped inside a single-quoted JS literal, so the resource text
         ' must not contain a quote or backslash.
         sb.AppendFormat("$('#{0}').AK_AjaxCheckError({{ html:'{1}', enable_xhr:enable_xhr, status:xhr.status, statusText:xhr.statusText }});", span_check.ClientID, pt_handlerError)
-        r = sb.ToString
-        Return r
+        Return sb.ToString
     End Function
 
     Private Function jQueryAjax_OnComplete() As String
-        Dim r As String
         Dim sb As New StringBuilder
         ' Both run on completion whatever the outcome: the result area appears and the preloader
         ' goes away.
         sb.AppendFormat("$('#{0}').fadeIn();", git_check.ClientID)
         sb.AppendFormat("$('#{0}').fadeOut();", git_section_preloader.ClientID)
-        r = sb.ToString
-        Return r
+        Return sb.ToString
     End Function
 #Region ":: REGISTER PHONE ::"
     Private Function jQueryAjax_RegisterPhone() As StringBuilder
-        Dim r As StringBuilder
         Dim retVal_ok As String = "SOFTWARE ACTIVATED SUCCESSFULLY"
         Dim handlerTimeout As Integer = 20
-        Dim eol As String = Environment.NewLine
         Dim handlerURL As String
         Dim sbFormData As StringBuilder
-        Dim sbHandlerParams As StringBuilder
         Dim sbProcessData As StringBuilder
 
         'DEFINICION DE PARAMETROS DE LA LLAMADA
@@ -258,9 +251,7 @@ Partial Public Class licensing_cisco_v3_mia_license
         sbProcessData.AppendFormat("$('#{0}').AK_AjaxCheckOK( {{ html:check_message, addClass:check_class }} );", span_check.ClientID)
         'PROCESAMIENTO DE RESPUESTA
 
-        r = HelpersObnorelPublic.jQuery.jQueryAjax(handlerURL, handlerTimeout, sbFormData.ToString, sbProcessData.ToString, jQueryAjax_OnError, jQueryAjax_OnComplete)
-
-        Return r
+        Return HelpersObnorelPublic.jQuery.jQueryAjax(handlerURL, handlerTimeout, sbFormData.ToString, sbProcessData.ToString, jQueryAjax_OnError, jQueryAjax_OnComplete)
     End Function
 #End Region
 #End Region
@@ -301,19 +292,17 @@ Partial Public Class licensing_cisco_v3_mia_license
         ' At least one search above must match. Otherwise xActuallyInUse is Nothing and these
         ' member reads throw. The text shows as key//customer number, e.g. key ABC and customer 42
         ' give ABC//42.
-        div_licInfo.InnerHtml = String.Format("{0}//{1}", CType(xActuallyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, CType(xActuallyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).CustomerNumber)
-        btn_continue.Attributes.Add("data-customer-number", CType(xActuallyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).CustomerNumber)
-        btn_continue.Attributes.Add("data-license-key", CType(xActuallyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey)
-        btn_continue.Attributes.Add("data-license-key-guid", CType(xActuallyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).GUID)
+        div_licInfo.InnerHtml = String.Format("{0}//{1}", xActuallyInUse.LicenseKey, xActuallyInUse.CustomerNumber)
+        btn_continue.Attributes.Add("data-customer-number", xActuallyInUse.CustomerNumber)
+        btn_continue.Attributes.Add("data-license-key", xActuallyInUse.LicenseKey)
+        btn_continue.Attributes.Add("data-license-key-guid", xActuallyInUse.GUID)
 
 
         If Not CType(xActuallyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).IsTestKey Then
             div_trialCountdown_wrapper.Visible = False
         Else
-            Dim cssClass As String = String.Empty
-            Dim fontSize As Integer = 0
-            cssClass = "div_ak_countdown div_ak_countdown_S"
-            fontSize = 35
+            Dim cssClass As String = "div_ak_countdown div_ak_countdown_S"
+            Dim fontSize As Integer = 35
 
             Dim sb As New StringBuilder
             sb.AppendLine("$(function(){")
