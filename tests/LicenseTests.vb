@@ -54,7 +54,7 @@ Public Class LicenseTests
 
 #Region ":: LICENCE PAGE ::"
     <Fact>
-    Public Sub J1_FullKeyPage_ShowsKeyAndWiresButtons()
+    Public Sub FullKeyPage_ShowsKeyAndWiresButtons()
         Dim s As String = NewScheme(0)
         Dim g As String = AddKey(s, "1001")
         Dim c As New WebClient
@@ -69,7 +69,7 @@ Public Class LicenseTests
         Assert.DoesNotContain("div_trialCountdown", html)
         Assert.Matches("(?s)<head>.*<script src=""/js/jquery.js""></script>.*/assets/styles.css"" rel=""stylesheet"" />.*</head>", html)
         Assert.Contains("url: '/licensing/handlers/license_register_phone.ashx" & Query(s, "1001", "phone-1") & "'", html)
-        ' J4: the close button calls the softphone's terminate.
+        ' The close button calls the softphone's terminate.
         Assert.Matches("\$\('#btn_terminateApplication'\)\.click\(function\(e\)\{\s*e\.preventDefault\(\);\s*window\.setTimeout\(function\(\) \{ ak__qtChannel__jsTerminatePhone\(\) \}", html)
     End Sub
 
@@ -91,7 +91,7 @@ Public Class LicenseTests
     End Sub
 
     <Fact>
-    Public Sub J2_TrialKeyPage_CountsDownToTrialEnd_NeverBelow7Days()
+    Public Sub TrialKeyPage_CountsDownToTrialEnd_NeverBelow7Days()
         For Each xDays As Integer() In {New Integer() {3, 7}, New Integer() {14, 14}}
             Dim s As String = NewScheme(xDays(0))
             AddKey(s, "3001", isTestKey:=True)
@@ -105,7 +105,7 @@ Public Class LicenseTests
 
 #Region ":: ACTIVATION ::"
     <Fact>
-    Public Sub J3_Activation_RegistersThePhone()
+    Public Sub Activation_RegistersThePhone()
         Dim s As String = NewScheme(0)
         Dim g As String = AddKey(s, "4001")
         Dim r As Dictionary(Of String, Object) = Register(s, "4001", "phone-1", g)

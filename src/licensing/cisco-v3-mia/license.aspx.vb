@@ -106,12 +106,12 @@ Partial Public Class licensing_cisco_v3_mia_license
         sb.AppendLine("}")
 
         'RELOAD PAGE OUTSIDE (TO OPEN LICENSING)
-        sb.AppendLine(" function QT___CloseInternalBrowser(doRaloadPage, navigateTo) {")
+        sb.AppendLine(" function QT___CloseInternalBrowser(doReloadPage, navigateTo) {")
         sb.AppendLine("     window.setTimeout(function() {")
         If pRequest.Window = HelpersLicenseForm.ParentWindow.WPF_Dialog_Browser Then
             sb.AppendLine("     ak__qtChannel__jsCloseInternalBrowser();")
         ElseIf pRequest.Window = HelpersLicenseForm.ParentWindow.QT_PhoneWindow Then
-            sb.AppendLine("     if (doRaloadPage) {")
+            sb.AppendLine("     if (doReloadPage) {")
             sb.AppendLine("         if (typeof navigateTo !== 'undefined') {")
             sb.AppendLine("             console.log(navigateTo);")
             sb.AppendLine("             ak__qtChannel__jsOpenInInternalBrowser(navigateTo);")
